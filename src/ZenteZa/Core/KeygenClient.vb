@@ -504,7 +504,7 @@ Namespace ZenteZa.Core
             End Using
         End Function
 
-        Private Function GetWmiValue(query As String, propName As String) As String
+        Friend Shared Function GetWmiValue(query As String, propName As String) As String
             Try
                 Using s = New Management.ManagementObjectSearcher(query)
                     For Each o In s.Get()
