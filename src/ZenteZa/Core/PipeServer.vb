@@ -56,12 +56,16 @@ Public Class PipeServer
             Dim pipeServer As NamedPipeServerStream = Nothing
             Try
                 ' Mevcut hesaba okuma/yazma izni veren pipe oluştur
-                Dim pipeSecurity As New PipeSecurity()
-                Dim currentIdentity As WindowsIdentity = WindowsIdentity.GetCurrent()
-                pipeSecurity.AddAccessRule(New PipeAccessRule(
-                    currentIdentity.User,
-                    PipeAccessRights.ReadWrite,
-                    AccessControlType.Allow))
+                ' (Windows dışında, örn. Mono/Linux, ACL desteklenmez: Nothing verilir)
+                Dim pipeSecurity As PipeSecurity = Nothing
+                If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+                    pipeSecurity = New PipeSecurity()
+                    Dim currentIdentity As WindowsIdentity = WindowsIdentity.GetCurrent()
+                    pipeSecurity.AddAccessRule(New PipeAccessRule(
+                        currentIdentity.User,
+                        PipeAccessRights.ReadWrite,
+                        AccessControlType.Allow))
+                End If
 
                 pipeServer = New NamedPipeServerStream(
                     "ZenteZa",
