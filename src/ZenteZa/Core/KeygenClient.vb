@@ -139,12 +139,27 @@ Namespace ZenteZa.Core
         Private Const PROXY_TIMEOUT_SEC As Integer = 30
 
         ' ── URL'ler ──
-        Private Shared ReadOnly API_VALIDATE_KEY As String = $"https://api.keygen.sh/v1/accounts/{ACCOUNT_SLUG}/licenses/actions/validate-key"
+        ''' <summary>Keygen API kökü: KEYGEN_API_URL ortam değişkeni, yoksa https://api.keygen.sh.</summary>
+        Private Shared ReadOnly Property KEYGEN_API_URL As String
+            Get
+                Return If(Environment.GetEnvironmentVariable("KEYGEN_API_URL"), "https://api.keygen.sh")
+            End Get
+        End Property
+        Private Shared ReadOnly Property API_VALIDATE_KEY As String
+            Get
+                Return $"{KEYGEN_API_URL}/v1/accounts/{ACCOUNT_SLUG}/licenses/actions/validate-key"
+            End Get
+        End Property
         ''' <summary>
         ''' One endpoint serves every proxy call. The three later calls tell the proxy apart by
-        ''' their "action" field, while the trial request sends no action field at all.
+        ''' their "action" field, while the trial request sends no action field at all. The
+        ''' TRIAL_PROXY_URL environment variable replaces the default address.
         ''' </summary>
-        Private Const TRIAL_PROXY_URL As String = "https://script.google.com/macros/s/YOUR_DEPLOYMENT_ID/exec"
+        Private Shared ReadOnly Property TRIAL_PROXY_URL As String
+            Get
+                Return If(Environment.GetEnvironmentVariable("TRIAL_PROXY_URL"), "https://script.google.com/macros/s/YOUR_DEPLOYMENT_ID/exec")
+            End Get
+        End Property
 
         ' ════════════════════════════════════════════
         '  S O N U Ç   S I N I F L A R I
@@ -605,7 +620,7 @@ Namespace ZenteZa.Core
             ' proxy host is not looked up.
             Try
                 If Not NetworkInterface.GetIsNetworkAvailable() Then Return False
-                Dim entry = Dns.GetHostEntry("api.keygen.sh")
+                Dim entry = Dns.GetHostEntry(New Uri(KEYGEN_API_URL).Host)
                 Return entry.AddressList.Length > 0
             Catch
                 ' Any resolution failure counts as offline, so callers return NO_INTERNET or False
@@ -618,8 +633,8 @@ Namespace ZenteZa.Core
             If String.IsNullOrEmpty(s) Then Return ""
             ' Backslashes are doubled before quotes are escaped. Reversing the order would double
             ' the backslash just added in front of each quote. For example, C:\x"y becomes
-            ' C:\\x\"y.
-            Return s.Replace("\", "\\").Replace("""", "\""")
+            ' C:\\x\"y. Carriage return, line feed and tab become \r, \n and \t.
+            Return s.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t")
         End Function
 
         ' ── JSON yardımcıları (PipeProtocol üzerinden) ──
