@@ -75,6 +75,9 @@ Module ProxyStub
             Return ErrorReply("BAD_SIGNATURE")
         End If
 
+        ' JSON.parse, as the Apps Script parses, rejects raw control characters inside strings;
+        ' JavaScriptSerializer would let them through.
+        If HasRawControlCharInString(body) Then Return ErrorReply("BAD_JSON", "JSON.parse: dizgede kaçışsız kontrol karakteri.")
         Dim req = Json.Deserialize(Of Dictionary(Of String, Object))(body)
         Dim action = If(req.ContainsKey("action"), CStr(req("action")), Nothing)
         Select Case action
@@ -122,6 +125,20 @@ Module ProxyStub
         Dim d As New Dictionary(Of String, Object) From {{"success", False}, {"error", errorCode}}
         If detail IsNot Nothing Then d("detail") = detail
         Return Json.Serialize(d)
+    End Function
+
+    Private Function HasRawControlCharInString(body As String) As Boolean
+        Dim inString = False
+        For i = 0 To body.Length - 1
+            If inString AndAlso body(i) = "\"c Then
+                i += 1
+            ElseIf body(i) = """"c Then
+                inString = Not inString
+            ElseIf inString AndAlso AscW(body(i)) < 32 Then
+                Return True
+            End If
+        Next
+        Return False
     End Function
 
     Private Function HmacHex(message As String) As String
