@@ -27,6 +27,12 @@ Public Class PipeTests
     End Sub
 
     <Fact>
+    Public Sub CheckLicenseAnswersAFreshCacheAtOnceAndValidatesAStaleOne()
+        Assert.Equal("VALID", Send("action", "checkLicense", "module", "ZzTestFresh")("status"))
+        Assert.Equal("SIGNATURE_INVALID", Send("action", "checkLicense", "module", "ZzTestStale")("status"))
+    End Sub
+
+    <Fact>
     Public Sub CheckLicenseValidatesTheRegistryKeyAndStoresTheVersions()
         Assert.True(ZenteZa.Security.StorageManager.SaveLicenseKey("ZzTestReg", "key/made-up.sig"))
         Dim reply = Send("action", "checkLicense", "module", "ZzTestReg",

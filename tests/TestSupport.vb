@@ -91,13 +91,24 @@ Public Class CleanState
     End Sub
 End Class
 
-''' <summary>The service started in this process, as console mode starts it.</summary>
+''' <summary>
+''' The service started in this process, as console mode starts it, over the cache an earlier run
+''' left: ZzTestFresh checked just now and ZzTestStale four minutes ago, both valid with licence
+''' id lic-1.
+''' </summary>
 Public Class RunningService
     Inherits CleanState
 
     Public ReadOnly Service As New LicenseService()
 
     Public Sub New()
+        Dim saved As New LicenseCache("")
+        For Each c In {("ZzTestFresh", 0), ("ZzTestStale", -4)}
+            saved.RegisterKey(c.Item1, "key/made-up.sig")
+            saved.UpdateFromValidation(c.Item1, New KeygenClient.ValidationResult With {.IsValid = True, .LicenseId = "lic-1"})
+            saved.GetEntry(c.Item1).LastCheck = DateTime.Now.AddMinutes(c.Item2)
+        Next
+        saved.SaveToDisk()
         Service.StartConsoleMode()
     End Sub
 

@@ -221,7 +221,7 @@ Public Class PipeServer
 
         ' Cache'de bu modül var mı ve yeterince taze mı?
         ' 180 saniye = 3 dakika TTL
-        If Not _cache.IsStale(moduleName, 180) Then
+        If Not _cache.IsStale(moduleName, 3) Then
             ' Cache yeterince taze, doğrudan dön
             ' Ancak AcadVer değişmişse (örn. -1 default'tan gerçek versiyona geçiş)
             ' cache'deki eski değeri güncelle — aksi halde polling stale olana kadar beklerdi
