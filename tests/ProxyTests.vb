@@ -105,7 +105,11 @@ Public Class ProxyTests
     End Sub
 
     <Fact>
-    Public Sub ActivateMachinePingNeedsACachedLicenceId()
+    Public Sub ActivateMachinePingIsRefusedByTheLicenceServer()
+        Dim reply = Send("action", "activateMachinePing", "module", "ZzTestFresh")
+        Assert.False(CBool(reply("success")))
+        Assert.Equal("PING_FAILED", reply("status"))
+        Assert.Equal("", reply("errorMessage"))
         Assert.Equal("NO_LICENSE_ID", Send("action", "activateMachinePing", "module", "ZzTestNoId")("status"))
     End Sub
 
