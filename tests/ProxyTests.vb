@@ -27,6 +27,16 @@ Public Class ProxyTests
             Loop
         End Sub
 
+        ''' <summary>The stand-in's metadata record, waited for: some are sent in the background.</summary>
+        Public Function MetadataRecord(id As String) As Dictionary(Of String, Object)
+            Dim file = Path.Combine(DataDir, "metadata.json")
+            Dim deadline = DateTime.Now.AddSeconds(20)
+            While Not (IO.File.Exists(file) AndAlso IO.File.ReadAllText(file).Contains(id)) AndAlso DateTime.Now < deadline
+                Threading.Thread.Sleep(100)
+            End While
+            Return ReadJson(Of Dictionary(Of String, Dictionary(Of String, Object)))(IO.File.ReadAllText(file))(id)
+        End Function
+
         Public Function LastErrorReport() As Dictionary(Of String, Object)
             Dim lines = File.ReadAllLines(Path.Combine(DataDir, "error_reports.jsonl"))
             Return ReadJson(Of Dictionary(Of String, Object))(lines.Last())
@@ -76,14 +86,20 @@ Public Class ProxyTests
         Dim reply = Send("action", "sendMetadata", "module", "ZzTestMeta", "fingerprint", "fp-test",
                          "acadVer", "2025", "modVer", "1.2.3", "coreVer", "1.0", "blkVer", "2.0", "stdVer", "3.0")
         Assert.Equal("METADATA_SENT", reply("status"))
-        Dim records = ReadJson(Of Dictionary(Of String, Dictionary(Of String, Object)))(
-            File.ReadAllText(Path.Combine(_stub.DataDir, "metadata.json")))
-        Dim record = records("fp-test|ZzTestMeta")
+        Dim record = _stub.MetadataRecord("fp-test|ZzTestMeta")
         Assert.Equal({"2025", "1.2.3", "1.0", "2.0", "3.0"},
                      {record("acadVer"), record("ModVer"), record("CoreVer"), record("BlkVer"), record("StdVer")})
         Dim saved As New LicenseCache("")
         saved.LoadFromDisk()
         Assert.Equal(record("machineId"), saved.GetEntry("ZzTestMeta").MachineId)
+    End Sub
+
+    <Fact>
+    Public Sub CheckLicenseSendsMetadataWhenTheAddInsVersionChanges()
+        Dim reply = Send("action", "checkLicense", "module", "ZzTestFresh", "fingerprint", "fp-auto", "modVer", "2.0.0", "acadVer", "2026")
+        Assert.Equal("VALID", reply("status"))
+        Dim record = _stub.MetadataRecord("fp-auto|ZzTestFresh")
+        Assert.Equal({"2.0.0", "2026", "lic-1"}, {record("ModVer"), record("acadVer"), record("licenseId")})
     End Sub
 
     <Fact>
