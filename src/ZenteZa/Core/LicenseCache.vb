@@ -498,7 +498,7 @@ Public Class LicenseCache
     ''' Backslashes are doubled before quotes are escaped, so an added escape is never escaped
     ''' again. For example, a\b"c becomes a\\b\"c. Null and empty both become "".
     ''' </summary>
-    Private Shared Function Esc(s As String) As String
+    Friend Shared Function Esc(s As String) As String
         If String.IsNullOrEmpty(s) Then Return ""
         Return s.Replace("\", "\\").Replace("""", "\""")
     End Function

@@ -100,17 +100,12 @@ Public Module PipeProtocol
     Public Function SerializeResponse(response As PipeResponse) As String
         Dim sb As New System.Text.StringBuilder("{")
         sb.Append(String.Format("""success"":{0},""isValid"":{1},", If(response.Success, "true", "false"), If(response.IsValid, "true", "false")))
-        sb.Append(String.Format("""status"":""{0}"",""errorMessage"":""{1}"",", Esc(response.Status), Esc(response.ErrorMessage)))
-        sb.Append(String.Format("""licenseType"":""{0}"",""daysLeft"":{1},", Esc(response.LicenseType), response.DaysLeft))
-        sb.Append(String.Format("""expiry"":""{0}"",""cachedAt"":""{1}"",", Esc(response.Expiry), Esc(response.CachedAt)))
-        sb.Append(String.Format("""licenseKey"":""{0}"",""serviceVersion"":""{1}"",", Esc(response.LicenseKey), Esc(response.ServiceVersion)))
-        sb.Append(String.Format("""hmac"":""{0}""", Esc(response.Hmac)))
+        sb.Append(String.Format("""status"":""{0}"",""errorMessage"":""{1}"",", LicenseCache.Esc(response.Status), LicenseCache.Esc(response.ErrorMessage)))
+        sb.Append(String.Format("""licenseType"":""{0}"",""daysLeft"":{1},", LicenseCache.Esc(response.LicenseType), response.DaysLeft))
+        sb.Append(String.Format("""expiry"":""{0}"",""cachedAt"":""{1}"",", LicenseCache.Esc(response.Expiry), LicenseCache.Esc(response.CachedAt)))
+        sb.Append(String.Format("""licenseKey"":""{0}"",""serviceVersion"":""{1}"",", LicenseCache.Esc(response.LicenseKey), LicenseCache.Esc(response.ServiceVersion)))
+        sb.Append(String.Format("""hmac"":""{0}""", LicenseCache.Esc(response.Hmac)))
         Return sb.Append("}").ToString()
-    End Function
-
-    Private Function Esc(s As String) As String
-        If String.IsNullOrEmpty(s) Then Return ""
-        Return s.Replace("\", "\\").Replace("""", "\""")
     End Function
 
     ''' <summary>
