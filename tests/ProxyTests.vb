@@ -111,10 +111,11 @@ Public Class ProxyTests
         Assert.Equal("boom", report("errorMessage"))
 
         Dim logFile = Path.Combine(Path.GetDirectoryName(ExePath), "ccdhost_error.log")
-        File.WriteAllText(logFile, "dosyadaki hata kaydı")
+        ' A crash can leave a run of NULs at the end of the log file.
+        File.WriteAllText(logFile, "dosyadaki hata kaydı" & New String(ChrW(0), 3))
         Try
             Assert.Equal("ERROR_REPORT_SENT", Send("action", "sendErrorReport")("status"))
-            Assert.Equal(vbLf & "--- LOG ---" & vbLf & "dosyadaki hata kaydı", _stub.LastErrorReport()("logContent"))
+            Assert.Equal(vbLf & "--- LOG ---" & vbLf & "dosyadaki hata kaydı" & New String(ChrW(0), 3), _stub.LastErrorReport()("logContent"))
         Finally
             File.Delete(logFile)
         End Try

@@ -633,8 +633,9 @@ Namespace ZenteZa.Core
             If String.IsNullOrEmpty(s) Then Return ""
             ' Backslashes are doubled before quotes are escaped. Reversing the order would double
             ' the backslash just added in front of each quote. For example, C:\x"y becomes
-            ' C:\\x\"y. Carriage return, line feed and tab become \r, \n and \t.
-            Return s.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t")
+            ' C:\\x\"y. Carriage return, line feed and tab become \r, \n and \t, and any other
+            ' control character below U+0020 (such as the NULs a crash leaves in a log) a \u escape.
+            Return RegularExpressions.Regex.Replace(s.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t"), "[\x00-\x1F]", Function(m) "\u" & AscW(m.Value).ToString("x4"))
         End Function
 
         ' ── JSON yardımcıları (PipeProtocol üzerinden) ──
