@@ -78,17 +78,17 @@ Namespace ZenteZa.Core
             Dim req = DirectCast(WebRequest.Create(url), HttpWebRequest)
             req.Method = "POST"
             req.ContentType = "application/json"
-            req.Timeout = 30000
+            req.Timeout = PROXY_TIMEOUT_SEC * 1000
             ' Automatic redirects are off so the first response's status and Location header can
             ' be inspected here. The second request is then issued by hand as a GET.
             req.AllowAutoRedirect = False
 
-            Dim bytes1 = Encoding.UTF8.GetBytes(signedPayload)
+            Dim bytes = Encoding.UTF8.GetBytes(signedPayload)
             ' ContentLength must be the byte count of the UTF-8 body, not its character count.
             ' Non-ASCII text such as Turkish names makes the two differ.
-            req.ContentLength = bytes1.Length
+            req.ContentLength = bytes.Length
             Using ws = req.GetRequestStream()
-                ws.Write(bytes1, 0, bytes1.Length)
+                ws.Write(bytes, 0, bytes.Length)
             End Using
 
             ' Step 2: Read response — if 302, follow redirect with GET (GAS yeniden POST'ı reddeder)
@@ -108,7 +108,7 @@ Namespace ZenteZa.Core
                         ' sends back at the redirect target is returned as the reply, and any
                         ' further redirects from it are followed automatically.
                         req2.Method = "GET"
-                        req2.Timeout = 30000
+                        req2.Timeout = PROXY_TIMEOUT_SEC * 1000
                         req2.AllowAutoRedirect = True
                         Using resp2 = DirectCast(req2.GetResponse(), HttpWebResponse)
                             Using reader2 = New StreamReader(resp2.GetResponseStream(), Encoding.UTF8)
