@@ -240,12 +240,12 @@ Namespace ZenteZa
                                 Continue For
                             End If
 
-                            Dim newMachineId = _keygenClient.SendMetadataUpdate(moduleName, _fingerprint, acadVer, dllVer, vCore, vBlk, vStd, machineId, licenseId)
-                            If Not String.IsNullOrEmpty(newMachineId) Then
+                            Dim rawJson = _keygenClient.SendMetadataUpdate(moduleName, _fingerprint, acadVer, dllVer, vCore, vBlk, vStd, machineId, licenseId)
+                            If Not String.IsNullOrEmpty(rawJson) Then
                                 ' The response is searched for a machineId value, and the entry is
                                 ' changed only when one is found. An empty reply leaves the old
                                 ' MachineId in place.
-                                Dim mid = PipeProtocol.ExtractValue(newMachineId, "machineId")
+                                Dim mid = PipeProtocol.ExtractValue(rawJson, "machineId")
                                 If Not String.IsNullOrEmpty(mid) Then entry.MachineId = mid
                             End If
                             Console.WriteLine($"  [{moduleName}] Metadata gönderildi.")
